@@ -1,0 +1,429 @@
+Imports System.IO
+Imports System.Text
+Imports System.Net.Sockets
+Imports System.Data.SqlClient
+
+Public Class ClientTcpIp
+    Dim Fm As Form1
+    Public ADDRESS As String
+    Public objSck As TcpClient
+    Public objStm As NetworkStream
+
+    Public user As String
+    Public OK_USER As String
+
+    Public Sub ReadWrite()
+        Do
+            Try
+                Dim messageData As MemoryStream
+                Do
+                    Dim readBuffer As Byte() = New Byte(1023) {}
+                    messageData = New MemoryStream
+
+                    '受信する
+                    Dim byteSize As Integer = 0
+                    Do
+
+                        byteSize = objStm.Read(readBuffer, 0, readBuffer.Length)
+                        If byteSize = 0 Then
+                            Exit Do
+                        End If
+
+
+                        ' 終了文字（"\n"）以外の時、受信データのバイト数分、バッファーをまわす
+                        messageData.Write(readBuffer, 0, byteSize)
+
+                    Loop While (objStm.DataAvailable OrElse readBuffer(byteSize - 1) <> 10)
+
+                    If messageData.Length <= 0 Then
+                        Exit Do
+                    End If
+
+                    ' バイト型配列をString型に変換
+                    Dim message As String = Encoding.UTF8.GetString(messageData.ToArray(), 0, CInt(messageData.Length))
+
+                    messageData.Dispose()
+
+                    message = message.TrimEnd(ControlChars.Lf)
+
+                    Dim KEY As String = GetItemStreamText(message, 0)
+
+                    If KEY = "LOGIN" Then
+                        Dim retWK As String = RetLOGIN(message)
+                        SendMessageText("LOGIN", retWK)
+
+                        user = GetItemStreamText(message, 1)
+                        OK_USER = GetItemStreamText(retWK, 0)
+                        If OK_USER = "" Then
+                            ADDLOG("ログイン失敗", CStr(user) & ":" & CStr(ADDRESS))
+                            Fm.Invoke(TextBox1Delegate, {"ログイン失敗：(" & CStr(user) & ":" & CStr(ADDRESS) & ")"})
+                        Else
+                            ADDLOG("ログイン成功", CStr(user) & ":" & CStr(ADDRESS))
+                            Fm.Invoke(TextBox1Delegate, {"ログイン成功：(" & CStr(user) & ":" & CStr(ADDRESS) & ")"})
+                        End If
+                        Continue Do
+                    End If
+
+                    If KEY = "FOLDERGP" Then
+                        If OK_USER = "" Then
+                            SendMessageText("FOLDERGP", "0?")
+                        Else
+                            Dim retWK As String = RetFOLDERGP(message)
+                            SendMessageText("FOLDERGP", retWK)
+                        End If
+                        Continue Do
+                    End If
+
+                    If KEY = "FOLDERNODE" Then
+                        If OK_USER = "" Then
+                            SendMessageText("FOLDERNODE", "0?0?")
+                        Else
+                            Dim retWK As String = RetFOLDERNODE(message)
+                            SendMessageText("FOLDERNODE", retWK)
+                        End If
+                        Continue Do
+                    End If
+
+                    If KEY = "FILE" Then
+
+                        If OK_USER = "" Then
+                            SendMessageText("FILE", "0?0?")
+                        Else
+                            Dim retWK As String = RetFILE(message)
+                            SendMessageText("FILE", retWK)
+                        End If
+                        Continue Do
+                    End If
+
+                    If KEY = "UPLOAD" Then
+                        If OK_USER = "" Then
+                            SendMessageText("UPLOAD", "NG")
+                        Else
+                            Dim retWK As String = RetUPLOAD(message)
+                            SendMessageText("UPLOAD", retWK)
+
+                            ADDLOG("アップロード：" & GetItemStreamText(message, 2), CStr(user) & ":" & CStr(ADDRESS))
+                            Fm.Invoke(TextBox1Delegate, {"アップロード：(" & CStr(user) & "：" & CStr(ADDRESS) & ")：" & CStr(strFileName2)})
+                        End If
+                        Continue Do
+                    End If
+
+                    If KEY = "DOWNLOAD" Then
+                        If Not (OK_USER = "") Then
+                            Dim retWK As String = RetDOWNLOAD(message)
+                            SendMessageText("DOWNLOAD", retWK)
+
+                            ADDLOG("ダウンロード：" & GetItemStreamText(message, 3), CStr(user) & ":" & CStr(ADDRESS))
+                            Fm.Invoke(TextBox1Delegate, {"ダウンロード：(" & CStr(user) & "：" & CStr(ADDRESS) & ")：" & CStr(GetItemStreamText(message, 3))})
+                        End If
+                        Continue Do
+                    End If
+
+
+                    If KEY = "DELFILE" Then
+                        If OK_USER = "" Then
+                            SendMessageText("DELFILE", "NG")
+                        Else
+                            Dim retWK As String = RetDELFILE(message)
+                            SendMessageText("DELFILE", retWK)
+                        End If
+                        ADDLOG("ファイル削除：" & GetItemStreamText(message, 1) & "," & GetItemStreamText(message, 2) & "：" & GetItemStreamText(message, 3), CStr(user) & ":" & CStr(ADDRESS))
+                        Fm.Invoke(TextBox1Delegate, {"ファイル削除：(" & CStr(user) & "：" & CStr(ADDRESS) & ")：" & CStr(GetItemStreamText(message, 1)) & "," & CStr(GetItemStreamText(message, 2)) & "：" & CStr(GetItemStreamText(message, 3))})
+                        Continue Do
+                    End If
+
+                    If KEY = "UPDATEFILE" Then
+                        If OK_USER = "" Then
+                            SendMessageText("UPDATEFILE", "NG")
+                        Else
+                            Dim retWK As String = RetUPDATEFILE(message)
+                            SendMessageText("UPDATEFILE", retWK)
+                        End If
+                        ADDLOG("ファイル情報の変更", CStr(user) & ":" & CStr(ADDRESS))
+                        Fm.Invoke(TextBox1Delegate, {"ファイル情報の変更：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                        Continue Do
+                    End If
+
+                    If KEY = "DELNODE" Then
+                        If OK_USER = "" Then
+                            SendMessageText("DELNODE", "NG")
+                        Else
+                            Dim retWK As String = RetDELNODE(message)
+                            SendMessageText("DELNODE", retWK)
+                        End If
+                        ADDLOG("フォルダの削除", CStr(user) & ":" & CStr(ADDRESS))
+                        Fm.Invoke(TextBox1Delegate, {"フォルダの削除：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                        Continue Do
+                    End If
+
+
+                    If KEY = "UPDATENODE" Then
+                        If OK_USER = "" Then
+                            SendMessageText("UPDATENODE", "NG")
+                        Else
+                            Dim retWK As String = RetUPDATENODE(message)
+                            SendMessageText("UPDATENODE", retWK)
+                        End If
+                        ADDLOG("フォルダ情報の変更", CStr(user) & ":" & CStr(ADDRESS))
+                        Fm.Invoke(TextBox1Delegate, {"フォルダ情報の変更：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                        Continue Do
+                    End If
+
+                    If KEY = "ADDNODE" Then
+                        If OK_USER = "" Then
+                            SendMessageText("ADDNODE", "NG?0")
+                        Else
+                            Dim retWK As String = RetADDNODE(message)
+                            SendMessageText("ADDNODE", retWK)
+                        End If
+                        ADDLOG("フォルダの追加", CStr(user) & ":" & CStr(ADDRESS))
+                        Fm.Invoke(TextBox1Delegate, {"フォルダの追加：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                        Continue Do
+                    End If
+
+                    If KEY = "INFONODE" Then
+                        If OK_USER = "" Then
+                            SendMessageText("INFONODE", "NG?")
+                        Else
+                            Dim retWK As String = RetINFONODE(message)
+                            SendMessageText("INFONODE", retWK)
+                        End If
+                        Continue Do
+                    End If
+
+                    If KEY = "SEARACH" Then
+                        If OK_USER = "" Then
+                            SendMessageText("SEARACH", "0?")
+                        Else
+                            Dim retWK As String = RetSEARACH(message)
+                            SendMessageText("SEARACH", retWK)
+                        End If
+                        Continue Do
+                    End If
+
+
+                    If KEY = "UPLOADNG" Then
+                        If Not (OK_USER = "") Then
+                            Dim retWK As String = RetUPLOADNG(message)
+                            Fm.Invoke(TextBox1Delegate, {"アップロード失敗：(" & CStr(user) & "：" & CStr(ADDRESS) & ")：" & CStr(strFileName2)})
+                        End If
+                        Continue Do
+                    End If
+
+                    ADDLOG("キーが無効です。", CStr(user) & ":" & CStr(ADDRESS))
+                    Fm.Invoke(TextBox1Delegate, {"キーが無効です。：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+
+
+                Loop
+
+                messageData.Close()
+                ADDLOG("クライアントが切断されました。", CStr(user) & ":" & CStr(ADDRESS))
+                Fm.Invoke(TextBox1Delegate, {"クライアントが切断されました。：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+
+                objStm.Close()
+                objSck.Close()
+            Catch ex As Exception
+                ADDLOG("エラーが発生しました。", CStr(user) & ":" & CStr(ADDRESS))
+                Fm.Invoke(TextBox1Delegate, {"エラーが発生しました。：(" & CStr(user) & "：" & CStr(ADDRESS) & ")" & ex.Message})
+
+                My.Application.Log.WriteException(ex)
+                My.Application.Log.DefaultFileLogWriter.Flush()
+
+                Continue Do
+            End Try
+            Exit Do
+        Loop
+
+    End Sub
+
+    Public Sub SendMessageText(ByVal key As String, ByVal strText As String)
+        Dim message As String = key & "?" & strText & "?"
+
+
+        Dim sendBytes As Byte() = Encoding.UTF8.GetBytes(message & ControlChars.Lf)
+        objStm.Write(sendBytes, 0, sendBytes.Length)
+        objStm.Flush()
+        Return
+
+    End Sub
+
+    Sub New(ByVal frm As Form)
+        Fm = DirectCast(frm, Form1)
+        TextBox1Delegate = New WriteLineMessageHandler(AddressOf Fm.WriteLineMessage)
+    End Sub
+    Delegate Sub WriteLineMessageHandler(ByVal message As String)
+
+    Dim TextBox1Delegate As WriteLineMessageHandler
+
+    Public st As String
+    Public strFileName1 As String
+    Public strFileName2 As String
+    Public strFileName3 As String
+    Public file_size As Long
+
+    Public Function RetUPLOAD(ByVal kdat As String) As String
+        st = GetItemStreamText(kdat, 1)
+        strFileName1 = "TEST"
+        strFileName2 = GetItemStreamText(kdat, 2)
+        strFileName3 = GetItemStreamText(kdat, 3)
+        file_size = GetItemStreamText(kdat, 4)
+
+
+        Return RetUPLOAD_SUB()
+    End Function
+
+    Public Function RetUPLOAD_SUB() As String
+        Dim file_no As Long
+        Dim file_ver As Long
+        Try
+
+            Dim SQL As String
+            Dim cmd As SqlClient.SqlCommand = Cn.CreateCommand()
+            cmd.Parameters.Add("@folder_no", SqlDbType.VarChar).Value = If(st, "")
+            cmd.Parameters.Add("@file_org", SqlDbType.VarChar).Value = If(strFileName2, "")
+            cmd.Parameters.Add("@file_view", SqlDbType.NVarChar).Value = If(strFileName3, "")
+
+            SQL = "SELECT *  FROM m_file_info " & _
+                      " WHERE folder_no = @folder_no" & _
+                      " AND   file_org = @file_org ORDER BY file_no, file_ver DESC"
+            cmd.CommandText = SQL
+
+            Dim readerUpdate As SqlDataReader = cmd.ExecuteReader
+            cmd.Dispose()
+
+
+            If readerUpdate.Read() Then
+                file_no = CLng(readerUpdate("file_no"))
+                readerUpdate.Close()
+
+                SQL = "SELECT *  FROM m_file_info " & _
+                      " WHERE folder_no = @folder_no" & _
+                      " AND   file_org = @file_org" & _
+                      " OR    folder_no = -2" & _
+                      " AND   file_org = @file_org" & _
+                      " AND   file_no = " & CStr(file_no) & _
+                      " ORDER BY file_no, file_ver DESC"
+                cmd.CommandText = SQL
+
+                readerUpdate = cmd.ExecuteReader
+                cmd.Dispose()
+
+                If readerUpdate.Read() Then
+                    file_ver = CLng(readerUpdate("file_ver"))
+                    file_ver = file_ver + 1
+                Else
+                    file_ver = 0
+                End If
+                readerUpdate.Close()
+
+            Else
+                readerUpdate.Close()
+
+                SQL = "SELECT *  FROM m_file_info  ORDER BY file_no DESC"
+
+                cmd.CommandText = SQL
+
+                readerUpdate = cmd.ExecuteReader
+                cmd.Dispose()
+
+                If readerUpdate.Read() Then
+                    file_no = CLng(readerUpdate("file_no"))
+                    file_no = file_no + 1
+                Else
+                    file_no = 0
+                End If
+                file_ver = 0
+
+                readerUpdate.Close()
+            End If
+
+            cmd.Dispose()
+
+            Dim d1 As String = Format(System.DateTime.Now, "yyyy/MM/dd HH:mm:ss")
+
+            cmd.CommandText = "INSERT INTO m_file_info" & _
+                      " (  file_no,file_ver,folder_no,file_view,file_save,file_org,del_flag,sakusei,size)" & _
+                      " VALUES ( " & CLng(file_no) & "," & CLng(file_ver) & ",@folder_no,@file_view,NEWID() ,@file_org,0,'" & d1 & "'," & CStr(file_size) & ")"
+            cmd.ExecuteNonQuery()
+
+            SQL = "SELECT * FROM m_file_info " & _
+                   " WHERE file_no = " & CLng(file_no) & _
+                   " AND   file_ver = " & CLng(file_ver)
+
+            cmd.CommandText = SQL
+
+            Dim readerget As SqlDataReader = cmd.ExecuteReader
+            readerget.Read()
+
+            cmd.Dispose()
+
+            strFileName1 = readerget("file_save").ToString()
+
+            readerget.Close()
+
+        Catch ex As Exception
+            Dim cmd As SqlClient.SqlCommand = Cn.CreateCommand()
+            '登録されたデータを削除する
+
+            Dim SQL As String = "DELETE FROM m_file_info " & _
+               " WHERE file_no = " & CLng(file_no) & _
+               " AND   file_ver = " & CLng(file_ver)
+
+            cmd.CommandText = SQL
+            cmd.ExecuteNonQuery()
+            cmd.Dispose()
+
+        End Try
+        Return strFileName1 & "?" & FTP_URL & "?" & FTP_USER & "?" & FTP_PASSWORD & "?"
+
+    End Function
+
+    Public Function RetUPLOADNG(ByVal kdat As String) As String
+        Dim cmd As SqlClient.SqlCommand = Cn.CreateCommand()
+        '登録されたデータを削除する
+
+        Dim SQL As String = "DELETE FROM m_file_info " & _
+           " WHERE file_save = @file_save"
+        cmd.Parameters.Add("@file_save", SqlDbType.VarChar).Value = If(GetItemStreamText(kdat, 1), "")
+
+        cmd.CommandText = SQL
+        cmd.ExecuteNonQuery()
+        cmd.Dispose()
+        Return "NG"
+    End Function
+
+    Public Function RetDOWNLOAD(ByVal kdat As String) As String
+        Try
+            Dim file_no As Long
+            Dim file_ver As Long
+
+
+            file_no = CLng(GetItemStreamText(kdat, 1))
+            file_ver = CLng(GetItemStreamText(kdat, 2))
+
+            Dim SQL As String
+
+            Dim cmd As SqlClient.SqlCommand = Cn.CreateCommand()
+            SQL = "SELECT * FROM m_file_info " & _
+                    " WHERE file_no = " & CLng(file_no) & _
+                    " AND   file_ver = " & CLng(file_ver)
+
+            cmd.CommandText = SQL
+
+            Dim readerget As SqlDataReader = cmd.ExecuteReader
+            cmd.Dispose()
+
+            readerget.Read()
+            strFileName1 = readerget("file_save").ToString()
+            strFileName2 = readerget("file_org").ToString()
+
+            readerget.Close()
+
+        Catch ex As Exception
+
+        End Try
+        Return strFileName2 & "?" & strFileName1 & "?" & FTP_URL & "?" & FTP_USER & "?" & FTP_PASSWORD & "?"
+
+    End Function
+
+End Class
