@@ -227,9 +227,10 @@ Public Class ClientTcpIp
                 Fm.Invoke(TextBox1Delegate, {"エラーが発生しました。：(" & CStr(user) & "：" & CStr(ADDRESS) & ")" & ex.Message})
 
                 My.Application.Log.WriteException(ex)
-                My.Application.Log.DefaultFileLogWriter.Flush()
+                My.Application.Log.DefaultFileLogWriter.Close()
 
-                Continue Do
+                ' A stream closed by 停止 or by closing the window ends the thread.
+                If objSck.Connected Then Continue Do
             End Try
             Exit Do
         Loop
@@ -413,7 +414,7 @@ Public Class ClientTcpIp
             Dim readerget As SqlDataReader = cmd.ExecuteReader
             cmd.Dispose()
 
-            readerget.Read()
+            If Not readerget.Read() Then readerget.Close()
             strFileName1 = readerget("file_save").ToString()
             strFileName2 = readerget("file_org").ToString()
 

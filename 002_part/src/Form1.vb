@@ -38,6 +38,8 @@ Public Class Form1
 
             'Form2ログイン認証
             Form2.ShowDialog()
+            ' Under Mono a modal dialog shown from Load leaves this window disabled when it closes.
+            Me.Enabled = True
             ' Form2 sets ReturnDialog to False on cancel and after three failed tries. Both
             ' buttons stay disabled, so the listener cannot be started.
             If ReturnDialog = False Then

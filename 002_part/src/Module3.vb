@@ -338,7 +338,7 @@ Module Module3
             Dim group_name As String
             Dim del_flag As String
 
-            sdr.Read()
+            If Not sdr.Read() Then sdr.Close()
             folder_name = sdr.Item("folder_name").ToString
             group_name = sdr.Item("group_name").ToString
             del_flag = sdr.Item("del_flag").ToString
