@@ -290,7 +290,8 @@ Public Class Form1
         If SaveFileName_result = System.Windows.Forms.DialogResult.OK Then
             Try
                 'エディタの文字列全てを指定したファイルに上書き保存する
-                textBoxReceivedMessage.SaveFile(SaveFileName, RichTextBoxStreamType.PlainText)
+                ' Unicode: under Mono PlainText is written as ASCII, which loses every Japanese character.
+                textBoxReceivedMessage.SaveFile(SaveFileName, RichTextBoxStreamType.UnicodePlainText)
                 MessageBox.Show("保存されました", "保存")
             Catch ex As Exception
                 MessageBox.Show("次のエラーが発生したため保存できません。" + ControlChars.NewLine + ex.Message, "保存")
