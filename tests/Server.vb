@@ -77,14 +77,13 @@ Friend Class Server
         Form.Invoke(Sub() button.PerformClick())
     End Sub
 
-    ' Sets the port and presses 開始.
-    Function StartListener(Optional port As String = Nothing) As Server
-        Me.Port = If(port Is Nothing, FreePort(), CInt(port))
-        OnUi(Function()
-                 Form.TextBox1.Text = If(port, Me.Port.ToString())
-                 Form.Button1.PerformClick()
-                 Return True
-             End Function)
+    ' Sets a free port and presses 開始.
+    Function StartListener() As Server
+        Port = FreePort()
+        Form.Invoke(Sub()
+                        Form.TextBox1.Text = Port.ToString()
+                        Form.Button1.PerformClick()
+                    End Sub)
         Return Me
     End Function
 
@@ -101,11 +100,11 @@ Friend Class Server
         l.Stop()
     End Function
 
-    ' The open form of that type, once it is shown.
-    Shared Function WaitFor(Of T As Form)() As T
+    ' The open form of that type, once it is shown (and fits the match, when one is given).
+    Shared Function WaitFor(Of T As Form)(Optional match As Func(Of T, Boolean) = Nothing) As T
         Dim found As T = Nothing
         Until(Function()
-                  found = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible)
+                  found = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible AndAlso (match Is Nothing OrElse match(f)))
                   Return found IsNot Nothing
               End Function)
         Return found
@@ -113,11 +112,7 @@ Friend Class Server
 
     ' Waits for a message box, closes it and returns its text.
     Shared Function Message() As String
-        Dim box As Form = Nothing
-        Until(Function()
-                  box = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
-                  Return box IsNot Nothing
-              End Function)
+        Dim box = WaitFor(Of Form)(Function(f) f.GetType().Name = "MessageBoxForm")
         Dim text = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
         box.BeginInvoke(Sub() box.Close())
         Until(Function() Not box.Visible)
