@@ -1,11 +1,14 @@
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
 Imports ファイル管理サーバ
 
 ' Jobs 3, 5 and 6: the port, the log view and ADDLOG.
 Public Class WindowTests
-    ' 開始 refuses an empty port and one outside 1 to 65535; the port box lets only digits through.
+    ' 開始 refuses an empty port, one outside 1 to 65535 and one in use; the port box lets only
+    ' digits through.
     <Fact>
     Sub PortRules()
         Using s As New Server()
@@ -16,6 +19,12 @@ Public Class WindowTests
                 s.Form.BeginInvoke(Sub() s.Form.Button1.PerformClick())
                 Assert.Equal(If(port = "", "ポートを入力してください。", "正しいポートを入力してください。"), Server.Message())
             Next
+            Dim busy As New TcpListener(IPAddress.Any, 0)
+            busy.Start()
+            s.Form.Invoke(Sub() s.Form.TextBox1.Text = CType(busy.LocalEndpoint, IPEndPoint).Port.ToString())
+            s.Form.BeginInvoke(Sub() s.Form.Button1.PerformClick())
+            Assert.StartsWith("次のエラーが発生したため開始できません。", Server.Message())
+            busy.Stop()
             Assert.Equal({True, False}, s.Enabled())
             Dim keyPress = GetType(Form1).GetMethod("TextBox1_KeyPress", BindingFlags.NonPublic Or BindingFlags.Instance)
             Dim letter As New KeyPressEventArgs("a"c), digit As New KeyPressEventArgs("7"c)

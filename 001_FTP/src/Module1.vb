@@ -78,6 +78,8 @@ Friend Module Module1
             Dim res As System.Net.FtpWebResponse
             If ex.Status = WebExceptionStatus.ProtocolError Then
                 res = CType(ex.Response, System.Net.FtpWebResponse)
+                ' Finally closes the error response too.
+                ftpRes = res
                 If res.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable Then
                     'フォルダーが存在しない場合の応答
                     Return False

@@ -231,6 +231,8 @@ Public Class ClientTcpIp
 
                 ' A stream closed by 停止 or by closing the window ends the thread.
                 If objSck.Connected Then Continue Do
+                objStm.Close()
+                objSck.Close()
             End Try
             Exit Do
         Loop
@@ -276,6 +278,9 @@ Public Class ClientTcpIp
     Public Function RetUPLOAD_SUB() As String
         Dim file_no As Long
         Dim file_ver As Long
+        Dim inserted As Boolean
+        Dim readerUpdate As SqlDataReader = Nothing
+        Dim readerget As SqlDataReader = Nothing
         Try
 
             Dim SQL As String
@@ -289,7 +294,7 @@ Public Class ClientTcpIp
                       " AND   file_org = @file_org ORDER BY file_no, file_ver DESC"
             cmd.CommandText = SQL
 
-            Dim readerUpdate As SqlDataReader = cmd.ExecuteReader
+            readerUpdate = cmd.ExecuteReader
             cmd.Dispose()
 
 
@@ -346,6 +351,7 @@ Public Class ClientTcpIp
                       " (  file_no,file_ver,folder_no,file_view,file_save,file_org,del_flag,sakusei,size)" & _
                       " VALUES ( " & CLng(file_no) & "," & CLng(file_ver) & ",@folder_no,@file_view,NEWID() ,@file_org,0,'" & d1 & "'," & CStr(file_size) & ")"
             cmd.ExecuteNonQuery()
+            inserted = True
 
             SQL = "SELECT * FROM m_file_info " & _
                    " WHERE file_no = " & CLng(file_no) & _
@@ -353,7 +359,7 @@ Public Class ClientTcpIp
 
             cmd.CommandText = SQL
 
-            Dim readerget As SqlDataReader = cmd.ExecuteReader
+            readerget = cmd.ExecuteReader
             readerget.Read()
 
             cmd.Dispose()
@@ -363,6 +369,9 @@ Public Class ClientTcpIp
             readerget.Close()
 
         Catch ex As Exception
+            ' A reader left open would keep the shared connection busy.
+            If readerUpdate IsNot Nothing Then readerUpdate.Close()
+            If readerget IsNot Nothing Then readerget.Close()
             Dim cmd As SqlClient.SqlCommand = Cn.CreateCommand()
             '登録されたデータを削除する
 
@@ -371,9 +380,9 @@ Public Class ClientTcpIp
                " AND   file_ver = " & CLng(file_ver)
 
             cmd.CommandText = SQL
-            cmd.ExecuteNonQuery()
+            If inserted Then cmd.ExecuteNonQuery()
             cmd.Dispose()
-
+            Return "NG"
         End Try
         Return strFileName1 & "?" & FTP_URL & "?" & FTP_USER & "?" & FTP_PASSWORD & "?"
 
@@ -421,7 +430,9 @@ Public Class ClientTcpIp
             readerget.Close()
 
         Catch ex As Exception
-
+            ' No such file: the reply names none, not the file of an earlier request.
+            strFileName1 = ""
+            strFileName2 = ""
         End Try
         Return strFileName2 & "?" & strFileName1 & "?" & FTP_URL & "?" & FTP_USER & "?" & FTP_PASSWORD & "?"
 

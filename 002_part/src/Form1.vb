@@ -85,7 +85,7 @@ Public Class Form1
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        ' The empty check must come before CType, which throws on an empty string.
+        ' The empty check comes first, with its own message.
         If TextBox1.Text = "" Then
             MessageBox.Show("ポートを入力してください。", "ファイル管理クライアントサーバシステム")
             Return
@@ -93,18 +93,25 @@ Public Class Form1
 
         ' KeyPress lets only digits and backspace through. This check keeps the value within the
         ' TCP port range of 1 to 65535.
-        If CType(TextBox1.Text, Integer) < 1 Or CType(TextBox1.Text, Integer) > 65535 Then
+        ' TryParse also refuses pasted text and digits past Integer's range.
+        Dim port As Integer
+        If Not Integer.TryParse(TextBox1.Text, port) OrElse port < 1 Or port > 65535 Then
             MessageBox.Show("正しいポートを入力してください。", "ファイル管理クライアントサーバシステム")
             Return
         End If
 
         ' ＴＣＰポートを作成する
-        Dim port As Integer = CType(TextBox1.Text, Integer)
         ' IPAddress.Any listens on every local interface.
         Dim myEP As New IPEndPoint(IPAddress.Any, port)
 
         myListener = New TcpListener(myEP)
-        myListener.Start()
+        Try
+            myListener.Start()
+        Catch ex As SocketException
+            ' A port already in use leaves the listener stopped and 開始 usable.
+            MessageBox.Show("次のエラーが発生したため開始できません。" + ControlChars.NewLine + ex.Message, "ファイル管理クライアントサーバシステム")
+            Return
+        End Try
         Me.WriteLineMessage("リスナー開始")
 
         ' Accepting connections blocks, so it runs on a separate thread to keep the form
@@ -196,10 +203,11 @@ Public Class Form1
                 ' other connection is closed at once and logged as refused.
                 If I < myClient.GetLength(0) - 1 Then
                     ' ClientTcpIpオブジェクトを生成し、Clientsにセットする
-                    myClient(I) = New ClientTcpIp(Me)
-                    myClient(I).ADDRESS = DirectCast(objSck.Client.RemoteEndPoint, IPEndPoint).Address.ToString
-                    myClient(I).objSck = objSck
-                    myClient(I).objStm = objSck.GetStream
+                    ' The slot gets the client only once its socket is set: 停止 and closing read it.
+                    myClient(I) = New ClientTcpIp(Me) With {
+                        .ADDRESS = DirectCast(objSck.Client.RemoteEndPoint, IPEndPoint).Address.ToString,
+                        .objSck = objSck,
+                        .objStm = objSck.GetStream}
                     ' This runs on the listener thread.
                     ADDLOG("クライアントが接続しました。", DirectCast(objSck.Client.RemoteEndPoint, IPEndPoint).Address.ToString)
 
