@@ -6,9 +6,9 @@ Public Class StartupTests
     <Fact>
     Sub AdminLoginEnablesStart()
         Using s As New Server()
-        s.Login("admin", "admin")
-        s.WaitShown()
-        Assert.Equal({True, False}, s.Enabled())
+            s.Login("admin", "admin")
+            s.WaitShown()
+            Assert.Equal({True, False}, s.Enabled())
         End Using
     End Sub
 
@@ -33,21 +33,21 @@ Public Class StartupTests
     <Fact>
     Sub ThirdRefusedLoginLocksTheServer()
         Using s As New Server()
-        For Each login In {"admin", "user1", "admin"}
-            s.Login(login, If(login = "user1", "user1", "wrong"))
-            Assert.StartsWith("管理者ユーザでは、ありません。", Server.Message())
-        Next
-        s.WaitShown()
-        Assert.Equal({False, False}, s.Enabled())
+            For Each login In {"admin", "user1", "admin"}
+                s.Login(login, If(login = "user1", "user1", "wrong"))
+                Assert.StartsWith("管理者ユーザでは、ありません。", Server.Message())
+            Next
+            s.WaitShown()
+            Assert.Equal({False, False}, s.Enabled())
         End Using
     End Sub
 
     <Fact>
     Sub CancelLocksTheServer()
         Using s As New Server()
-        s.Cancel()
-        s.WaitShown()
-        Assert.Equal({False, False}, s.Enabled())
+            s.Cancel()
+            s.WaitShown()
+            Assert.Equal({False, False}, s.Enabled())
         End Using
     End Sub
 End Class
