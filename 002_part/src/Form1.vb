@@ -10,7 +10,7 @@ Imports System.Threading
 Public Class Form1
     Public ReturnDialog As Boolean
     Dim myListener As TcpListener
-    Dim myClient((256) - 1) As ClientTcpIp
+    Dim myClient(255) As ClientTcpIp
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
@@ -117,7 +117,7 @@ Public Class Form1
         ' Accepting connections blocks, so it runs on a separate thread to keep the form
         ' responsive.
         Dim myServerThread As New Thread(New ThreadStart(AddressOf ServerThread))
-        ' ＴＣＰポートをＣｌｉｅｎｔから受け入れ、ＩｘｐＣｌｉｅｎｔクラスに登録する処理を起動する
+        ' ＴＣＰポートをＣｌｉｅｎｔから受け入れ、ClientTcpIpクラスに登録する処理を起動する
         myServerThread.Start()
 
         ' 開始ボタンをグレーにして停止ボタンを使用可に
@@ -202,7 +202,7 @@ Public Class Form1
                 ' Only slots 0 to 254 are handed out, so at most 255 clients are held at once; any
                 ' other connection is closed at once and logged as refused.
                 If I < myClient.GetLength(0) - 1 Then
-                    ' ClientTcpIpオブジェクトを生成し、Clientsにセットする
+                    ' ClientTcpIpオブジェクトを生成し、myClientにセットする
                     ' The slot gets the client only once its socket is set: 停止 and closing read it.
                     myClient(I) = New ClientTcpIp(Me) With {
                         .ADDRESS = DirectCast(objSck.Client.RemoteEndPoint, IPEndPoint).Address.ToString,
@@ -211,7 +211,7 @@ Public Class Form1
                     ' This runs on the listener thread.
                     ADDLOG("クライアントが接続しました。", DirectCast(objSck.Client.RemoteEndPoint, IPEndPoint).Address.ToString)
 
-                    '２－２．一覧に記録する
+                    '一覧に記録する
                     textBoxReceivedMessage.BeginInvoke(New WriteLineMessageHandler(AddressOf WriteLineMessage), New Object() {"クライアントが接続しました。: (" + (I + 1).ToString + ")：" + DirectCast(objSck.Client.RemoteEndPoint, IPEndPoint).Address.ToString})
                     ' Each client gets its own thread running ReadWrite, so the accept loop can
                     ' keep waiting for the next connection.
@@ -221,7 +221,7 @@ Public Class Form1
                 Else
                     objSck.Close()
 
-                    '２－２．一覧に記録する
+                    '一覧に記録する
                     textBoxReceivedMessage.BeginInvoke(New WriteLineMessageHandler(AddressOf WriteLineMessage), New Object() {"接続拒否: (" + (I + 1).ToString + ")"})
                 End If
             Loop
