@@ -18,12 +18,12 @@ Public Class Form1
             Dim regkey_CU As RegistryKey = Registry.CurrentUser.OpenSubKey("software\jalmetra\ファイル管理クライアントサーバシステム")
 
             'DB接続文字列を取得
-            DB_Cnnect = CType(regkey_CU.GetValue("SQL_CN"), String)
+            DB_Connect = CType(regkey_CU.GetValue("SQL_CN"), String)
 
             'DBパスワード文字列を取得
             DB_Password = DC_password(CType(regkey_CU.GetValue("SQL_PASSWORD"), String), "a1b2c3d4e5f6g7")
             'DCパスワードをセットする
-            DB_Cnnect = DB_Cnnect.Replace("[**********]", DB_Password)
+            DB_Connect = DB_Connect.Replace("[**********]", DB_Password)
 
             'FTP接続情報を取得
             FTP_URL = CType(regkey_CU.GetValue("FTP_URL"), String)
@@ -32,7 +32,7 @@ Public Class Form1
             regkey_CU.Close()
 
             'DBとコネクト
-            Cn.ConnectionString = DB_Cnnect
+            Cn.ConnectionString = DB_Connect
             ' The connection is opened before the login because Form2 queries through Cn.
             Cn.Open()
 

@@ -4,7 +4,7 @@ Imports System.Text
 Module Module1
 
     Public Cn As New SqlConnection
-    Public DB_Cnnect As String
+    Public DB_Connect As String
     Public DB_Password As String
     Public FTP_URL As String
     Public FTP_USER As String
