@@ -55,11 +55,11 @@ Public Class ClientTcpIp
                         user = GetItemStreamText(message, 1)
                         OK_USER = GetItemStreamText(retWK, 0)
                         If OK_USER = "" Then
-                            ADDLOG("ログイン失敗", CStr(user) & ":" & CStr(ADDRESS))
-                            Fm.Invoke(TextBox1Delegate, {"ログイン失敗：(" & CStr(user) & ":" & CStr(ADDRESS) & ")"})
+                            ADDLOG("ログイン失敗", user & ":" & ADDRESS)
+                            Fm.Invoke(WriteLineMessageDelegate, {"ログイン失敗：(" & user & ":" & ADDRESS & ")"})
                         Else
-                            ADDLOG("ログイン成功", CStr(user) & ":" & CStr(ADDRESS))
-                            Fm.Invoke(TextBox1Delegate, {"ログイン成功：(" & CStr(user) & ":" & CStr(ADDRESS) & ")"})
+                            ADDLOG("ログイン成功", user & ":" & ADDRESS)
+                            Fm.Invoke(WriteLineMessageDelegate, {"ログイン成功：(" & user & ":" & ADDRESS & ")"})
                         End If
                         Continue Do
                     End If
@@ -102,8 +102,8 @@ Public Class ClientTcpIp
                             Dim retWK As String = RetUPLOAD(message)
                             SendMessageText("UPLOAD", retWK)
 
-                            ADDLOG("アップロード：" & GetItemStreamText(message, 2), CStr(user) & ":" & CStr(ADDRESS))
-                            Fm.Invoke(TextBox1Delegate, {"アップロード：(" & CStr(user) & "：" & CStr(ADDRESS) & ")：" & CStr(strFileName2)})
+                            ADDLOG("アップロード：" & GetItemStreamText(message, 2), user & ":" & ADDRESS)
+                            Fm.Invoke(WriteLineMessageDelegate, {"アップロード：(" & user & "：" & ADDRESS & ")：" & strFileName2})
                         End If
                         Continue Do
                     End If
@@ -113,8 +113,8 @@ Public Class ClientTcpIp
                             Dim retWK As String = RetDOWNLOAD(message)
                             SendMessageText("DOWNLOAD", retWK)
 
-                            ADDLOG("ダウンロード：" & GetItemStreamText(message, 3), CStr(user) & ":" & CStr(ADDRESS))
-                            Fm.Invoke(TextBox1Delegate, {"ダウンロード：(" & CStr(user) & "：" & CStr(ADDRESS) & ")：" & CStr(GetItemStreamText(message, 3))})
+                            ADDLOG("ダウンロード：" & GetItemStreamText(message, 3), user & ":" & ADDRESS)
+                            Fm.Invoke(WriteLineMessageDelegate, {"ダウンロード：(" & user & "：" & ADDRESS & ")：" & GetItemStreamText(message, 3)})
                         End If
                         Continue Do
                     End If
@@ -127,8 +127,8 @@ Public Class ClientTcpIp
                             Dim retWK As String = RetDELFILE(message)
                             SendMessageText("DELFILE", retWK)
                         End If
-                        ADDLOG("ファイル削除：" & GetItemStreamText(message, 1) & "," & GetItemStreamText(message, 2) & "：" & GetItemStreamText(message, 3), CStr(user) & ":" & CStr(ADDRESS))
-                        Fm.Invoke(TextBox1Delegate, {"ファイル削除：(" & CStr(user) & "：" & CStr(ADDRESS) & ")：" & CStr(GetItemStreamText(message, 1)) & "," & CStr(GetItemStreamText(message, 2)) & "：" & CStr(GetItemStreamText(message, 3))})
+                        ADDLOG("ファイル削除：" & GetItemStreamText(message, 1) & "," & GetItemStreamText(message, 2) & "：" & GetItemStreamText(message, 3), user & ":" & ADDRESS)
+                        Fm.Invoke(WriteLineMessageDelegate, {"ファイル削除：(" & user & "：" & ADDRESS & ")：" & GetItemStreamText(message, 1) & "," & GetItemStreamText(message, 2) & "：" & GetItemStreamText(message, 3)})
                         Continue Do
                     End If
 
@@ -139,8 +139,8 @@ Public Class ClientTcpIp
                             Dim retWK As String = RetUPDATEFILE(message)
                             SendMessageText("UPDATEFILE", retWK)
                         End If
-                        ADDLOG("ファイル情報の変更", CStr(user) & ":" & CStr(ADDRESS))
-                        Fm.Invoke(TextBox1Delegate, {"ファイル情報の変更：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                        ADDLOG("ファイル情報の変更", user & ":" & ADDRESS)
+                        Fm.Invoke(WriteLineMessageDelegate, {"ファイル情報の変更：(" & user & "：" & ADDRESS & ")"})
                         Continue Do
                     End If
 
@@ -151,8 +151,8 @@ Public Class ClientTcpIp
                             Dim retWK As String = RetDELNODE(message)
                             SendMessageText("DELNODE", retWK)
                         End If
-                        ADDLOG("フォルダの削除", CStr(user) & ":" & CStr(ADDRESS))
-                        Fm.Invoke(TextBox1Delegate, {"フォルダの削除：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                        ADDLOG("フォルダの削除", user & ":" & ADDRESS)
+                        Fm.Invoke(WriteLineMessageDelegate, {"フォルダの削除：(" & user & "：" & ADDRESS & ")"})
                         Continue Do
                     End If
 
@@ -164,8 +164,8 @@ Public Class ClientTcpIp
                             Dim retWK As String = RetUPDATENODE(message)
                             SendMessageText("UPDATENODE", retWK)
                         End If
-                        ADDLOG("フォルダ情報の変更", CStr(user) & ":" & CStr(ADDRESS))
-                        Fm.Invoke(TextBox1Delegate, {"フォルダ情報の変更：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                        ADDLOG("フォルダ情報の変更", user & ":" & ADDRESS)
+                        Fm.Invoke(WriteLineMessageDelegate, {"フォルダ情報の変更：(" & user & "：" & ADDRESS & ")"})
                         Continue Do
                     End If
 
@@ -176,8 +176,8 @@ Public Class ClientTcpIp
                             Dim retWK As String = RetADDNODE(message)
                             SendMessageText("ADDNODE", retWK)
                         End If
-                        ADDLOG("フォルダの追加", CStr(user) & ":" & CStr(ADDRESS))
-                        Fm.Invoke(TextBox1Delegate, {"フォルダの追加：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                        ADDLOG("フォルダの追加", user & ":" & ADDRESS)
+                        Fm.Invoke(WriteLineMessageDelegate, {"フォルダの追加：(" & user & "：" & ADDRESS & ")"})
                         Continue Do
                     End If
 
@@ -204,27 +204,27 @@ Public Class ClientTcpIp
 
                     If KEY = "UPLOADNG" Then
                         If Not (OK_USER = "") Then
-                            Dim retWK As String = RetUPLOADNG(message)
-                            Fm.Invoke(TextBox1Delegate, {"アップロード失敗：(" & CStr(user) & "：" & CStr(ADDRESS) & ")：" & CStr(strFileName2)})
+                            RetUPLOADNG(message)
+                            Fm.Invoke(WriteLineMessageDelegate, {"アップロード失敗：(" & user & "：" & ADDRESS & ")：" & strFileName2})
                         End If
                         Continue Do
                     End If
 
-                    ADDLOG("キーが無効です。", CStr(user) & ":" & CStr(ADDRESS))
-                    Fm.Invoke(TextBox1Delegate, {"キーが無効です。：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                    ADDLOG("キーが無効です。", user & ":" & ADDRESS)
+                    Fm.Invoke(WriteLineMessageDelegate, {"キーが無効です。：(" & user & "：" & ADDRESS & ")"})
 
 
                 Loop
 
                 messageData.Close()
-                ADDLOG("クライアントが切断されました。", CStr(user) & ":" & CStr(ADDRESS))
-                Fm.Invoke(TextBox1Delegate, {"クライアントが切断されました。：(" & CStr(user) & "：" & CStr(ADDRESS) & ")"})
+                ADDLOG("クライアントが切断されました。", user & ":" & ADDRESS)
+                Fm.Invoke(WriteLineMessageDelegate, {"クライアントが切断されました。：(" & user & "：" & ADDRESS & ")"})
 
                 objStm.Close()
                 objSck.Close()
             Catch ex As Exception
-                ADDLOG("エラーが発生しました。", CStr(user) & ":" & CStr(ADDRESS))
-                Fm.Invoke(TextBox1Delegate, {"エラーが発生しました。：(" & CStr(user) & "：" & CStr(ADDRESS) & ")" & ex.Message})
+                ADDLOG("エラーが発生しました。", user & ":" & ADDRESS)
+                Fm.Invoke(WriteLineMessageDelegate, {"エラーが発生しました。：(" & user & "：" & ADDRESS & ")" & ex.Message})
 
                 My.Application.Log.WriteException(ex)
                 My.Application.Log.DefaultFileLogWriter.Close()
@@ -246,17 +246,15 @@ Public Class ClientTcpIp
         Dim sendBytes As Byte() = Encoding.UTF8.GetBytes(message & ControlChars.Lf)
         objStm.Write(sendBytes, 0, sendBytes.Length)
         objStm.Flush()
-        Return
-
     End Sub
 
-    Sub New(ByVal frm As Form)
-        Fm = DirectCast(frm, Form1)
-        TextBox1Delegate = New WriteLineMessageHandler(AddressOf Fm.WriteLineMessage)
+    Sub New(ByVal frm As Form1)
+        Fm = frm
+        WriteLineMessageDelegate = New WriteLineMessageHandler(AddressOf Fm.WriteLineMessage)
     End Sub
     Delegate Sub WriteLineMessageHandler(ByVal message As String)
 
-    Dim TextBox1Delegate As WriteLineMessageHandler
+    Dim WriteLineMessageDelegate As WriteLineMessageHandler
 
     Public st As String
     Public strFileName1 As String
@@ -307,7 +305,7 @@ Public Class ClientTcpIp
                       " AND   file_org = @file_org" & _
                       " OR    folder_no = -2" & _
                       " AND   file_org = @file_org" & _
-                      " AND   file_no = " & CStr(file_no) & _
+                      " AND   file_no = " & file_no & _
                       " ORDER BY file_no, file_ver DESC"
                 cmd.CommandText = SQL
 
@@ -349,13 +347,13 @@ Public Class ClientTcpIp
 
             cmd.CommandText = "INSERT INTO m_file_info" & _
                       " (  file_no,file_ver,folder_no,file_view,file_save,file_org,del_flag,sakusei,size)" & _
-                      " VALUES ( " & CLng(file_no) & "," & CLng(file_ver) & ",@folder_no,@file_view,NEWID() ,@file_org,0,'" & d1 & "'," & CStr(file_size) & ")"
+                      " VALUES ( " & file_no & "," & file_ver & ",@folder_no,@file_view,NEWID() ,@file_org,0,'" & d1 & "'," & file_size & ")"
             cmd.ExecuteNonQuery()
             inserted = True
 
             SQL = "SELECT * FROM m_file_info " & _
-                   " WHERE file_no = " & CLng(file_no) & _
-                   " AND   file_ver = " & CLng(file_ver)
+                   " WHERE file_no = " & file_no & _
+                   " AND   file_ver = " & file_ver
 
             cmd.CommandText = SQL
 
@@ -376,8 +374,8 @@ Public Class ClientTcpIp
             '登録されたデータを削除する
 
             Dim SQL As String = "DELETE FROM m_file_info " & _
-               " WHERE file_no = " & CLng(file_no) & _
-               " AND   file_ver = " & CLng(file_ver)
+               " WHERE file_no = " & file_no & _
+               " AND   file_ver = " & file_ver
 
             cmd.CommandText = SQL
             If inserted Then cmd.ExecuteNonQuery()
@@ -415,8 +413,8 @@ Public Class ClientTcpIp
 
             Dim cmd As SqlClient.SqlCommand = Cn.CreateCommand()
             SQL = "SELECT * FROM m_file_info " & _
-                    " WHERE file_no = " & CLng(file_no) & _
-                    " AND   file_ver = " & CLng(file_ver)
+                    " WHERE file_no = " & file_no & _
+                    " AND   file_ver = " & file_ver
 
             cmd.CommandText = SQL
 
