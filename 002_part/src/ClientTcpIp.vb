@@ -103,7 +103,7 @@ Public Class ClientTcpIp
                             SendMessageText("UPLOAD", retWK)
 
                             ADDLOG("アップロード：" & GetItemStreamText(message, 2), user & ":" & ADDRESS)
-                            Fm.Invoke(WriteLineMessageDelegate, {"アップロード：(" & user & "：" & ADDRESS & ")：" & strFileName2})
+                            Fm.Invoke(WriteLineMessageDelegate, {"アップロード：(" & user & "：" & ADDRESS & ")：" & file_org})
                         End If
                         Continue Do
                     End If
@@ -205,7 +205,7 @@ Public Class ClientTcpIp
                     If KEY = "UPLOADNG" Then
                         If Not (OK_USER = "") Then
                             RetUPLOADNG(message)
-                            Fm.Invoke(WriteLineMessageDelegate, {"アップロード失敗：(" & user & "：" & ADDRESS & ")：" & strFileName2})
+                            Fm.Invoke(WriteLineMessageDelegate, {"アップロード失敗：(" & user & "：" & ADDRESS & ")：" & file_org})
                         End If
                         Continue Do
                     End If
@@ -256,17 +256,17 @@ Public Class ClientTcpIp
 
     Dim WriteLineMessageDelegate As WriteLineMessageHandler
 
-    Public st As String
-    Public strFileName1 As String
-    Public strFileName2 As String
-    Public strFileName3 As String
+    Public folder_no As String
+    Public file_save As String
+    Public file_org As String
+    Public file_view As String
     Public file_size As Long
 
     Public Function RetUPLOAD(ByVal kdat As String) As String
-        st = GetItemStreamText(kdat, 1)
-        strFileName1 = "TEST"
-        strFileName2 = GetItemStreamText(kdat, 2)
-        strFileName3 = GetItemStreamText(kdat, 3)
+        folder_no = GetItemStreamText(kdat, 1)
+        file_save = "TEST"
+        file_org = GetItemStreamText(kdat, 2)
+        file_view = GetItemStreamText(kdat, 3)
         file_size = GetItemStreamText(kdat, 4)
 
 
@@ -283,9 +283,9 @@ Public Class ClientTcpIp
 
             Dim SQL As String
             Dim cmd As SqlClient.SqlCommand = Cn.CreateCommand()
-            cmd.Parameters.Add("@folder_no", SqlDbType.VarChar).Value = If(st, "")
-            cmd.Parameters.Add("@file_org", SqlDbType.VarChar).Value = If(strFileName2, "")
-            cmd.Parameters.Add("@file_view", SqlDbType.NVarChar).Value = If(strFileName3, "")
+            cmd.Parameters.Add("@folder_no", SqlDbType.VarChar).Value = If(folder_no, "")
+            cmd.Parameters.Add("@file_org", SqlDbType.VarChar).Value = If(file_org, "")
+            cmd.Parameters.Add("@file_view", SqlDbType.NVarChar).Value = If(file_view, "")
 
             SQL = "SELECT *  FROM m_file_info " & _
                       " WHERE folder_no = @folder_no" & _
@@ -362,7 +362,7 @@ Public Class ClientTcpIp
 
             cmd.Dispose()
 
-            strFileName1 = readerget("file_save").ToString()
+            file_save = readerget("file_save").ToString()
 
             readerget.Close()
 
@@ -382,7 +382,7 @@ Public Class ClientTcpIp
             cmd.Dispose()
             Return "NG"
         End Try
-        Return strFileName1 & "?" & FTP_URL & "?" & FTP_USER & "?" & FTP_PASSWORD & "?"
+        Return file_save & "?" & FTP_URL & "?" & FTP_USER & "?" & FTP_PASSWORD & "?"
 
     End Function
 
@@ -422,17 +422,17 @@ Public Class ClientTcpIp
             cmd.Dispose()
 
             If Not readerget.Read() Then readerget.Close()
-            strFileName1 = readerget("file_save").ToString()
-            strFileName2 = readerget("file_org").ToString()
+            file_save = readerget("file_save").ToString()
+            file_org = readerget("file_org").ToString()
 
             readerget.Close()
 
         Catch ex As Exception
             ' No such file: the reply names none, not the file of an earlier request.
-            strFileName1 = ""
-            strFileName2 = ""
+            file_save = ""
+            file_org = ""
         End Try
-        Return strFileName2 & "?" & strFileName1 & "?" & FTP_URL & "?" & FTP_USER & "?" & FTP_PASSWORD & "?"
+        Return file_org & "?" & file_save & "?" & FTP_URL & "?" & FTP_USER & "?" & FTP_PASSWORD & "?"
 
     End Function
 
