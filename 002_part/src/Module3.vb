@@ -6,7 +6,7 @@ Module Module3
         Sql = Sql & " WHERE u_check = 0 "
         Sql = Sql & " AND login_name = @login_name "
         Sql = Sql & " AND login_password = @login_password "
-        Dim sCmd As SqlCommand = (Module1.Cn.CreateCommand)
+        Dim sCmd As SqlCommand = Module1.Cn.CreateCommand
         Dim sdr As SqlDataReader
         sCmd.CommandText = Sql
         sCmd.Parameters.AddWithValue("@login_name", GetItemStreamText(kdat, 1))
@@ -29,7 +29,7 @@ Module Module3
         Sql = Sql & " WHERE u_check = 0 AND group_no = 'ZZZ' "
         Sql = Sql & " AND login_name = @login_name "
         Sql = Sql & " AND login_password = @login_password "
-        Dim sCmd2 As SqlCommand = (Module1.Cn.CreateCommand)
+        Dim sCmd2 As SqlCommand = Module1.Cn.CreateCommand
         sCmd2.CommandText = Sql
         sCmd2.Parameters.AddWithValue("@login_name", GetItemStreamText(kdat, 1))
         sCmd2.Parameters.AddWithValue("@login_password", GetItemStreamText(kdat, 2))
