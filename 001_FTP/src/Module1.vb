@@ -40,12 +40,12 @@ Friend Module Module1
         Dim sourceBytes As Byte() = Convert.FromBase64String(sourceString)
 
         '対称復号化オブジェクトの作成
-        Dim encryptor As ICryptoTransform = rijndael.CreateDecryptor()
-        Dim encrypted As Byte() = encryptor.TransformFinalBlock(sourceBytes, 0, sourceBytes.Length)
-        encryptor.Dispose()
+        Dim decryptor As ICryptoTransform = rijndael.CreateDecryptor()
+        Dim decrypted As Byte() = decryptor.TransformFinalBlock(sourceBytes, 0, sourceBytes.Length)
+        decryptor.Dispose()
 
         'バイト型配列を文字列に変換して結果を返す
-        Return Encoding.UTF8.GetString(encrypted)
+        Return Encoding.UTF8.GetString(decrypted)
     End Function
     Private Sub GenerateKeyFromPassword(password As String, keySize As Integer, ByRef key As Byte(), blockSize As Integer, ByRef iv As Byte())
         'Saltを決定する
