@@ -219,9 +219,6 @@ Public Class ClientTcpIp
                 messageData.Close()
                 ADDLOG("クライアントが切断されました。", user & ":" & ADDRESS)
                 Fm.Invoke(WriteLineMessageDelegate, {"クライアントが切断されました。：(" & user & "：" & ADDRESS & ")"})
-
-                objStm.Close()
-                objSck.Close()
             Catch ex As Exception
                 ADDLOG("エラーが発生しました。", user & ":" & ADDRESS)
                 Fm.Invoke(WriteLineMessageDelegate, {"エラーが発生しました。：(" & user & "：" & ADDRESS & ")" & ex.Message})
@@ -231,9 +228,9 @@ Public Class ClientTcpIp
 
                 ' A stream closed by 停止 or by closing the window ends the thread.
                 If objSck.Connected Then Continue Do
-                objStm.Close()
-                objSck.Close()
             End Try
+            objStm.Close()
+            objSck.Close()
             Exit Do
         Loop
 
